@@ -962,6 +962,23 @@ Partial Public Class PhotoGrabWindow
         Cursor = Nothing
     End Sub
 
+    Private Sub Button_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)
+        ' The codes Track3D_MouseMove reads: 1 left (rotate or roll), 2 middle (move along the
+        ' view), 3 right (pan).
+        Select Case e.ChangedButton
+            Case MouseButton.Left
+                mDown = 1
+            Case MouseButton.Middle
+                mDown = 2
+            Case MouseButton.Right
+                mDown = 3
+        End Select
+        ' Taken as Track3D_MouseMove takes pt, so the first move does not jump.
+        Dim ptMouse As Point = Mouse.GetPosition(Track3DN)
+        mLastPos = New Point(ptMouse.X - (Track3DN.ActualWidth / 2), (Track3DN.ActualHeight / 2) - ptMouse.Y)
+        mMove = False
+    End Sub
+
     Private Sub Button_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Track3DN.MouseUp
 
         mDown = 0
@@ -1085,7 +1102,7 @@ Partial Public Class PhotoGrabWindow
                     ' axis, which the camera matrix then carries into camera space.
                     Dim vAxCam As New Vector3D(-yDiff, xDiff, 0)
                     vAx = Vector3D.Multiply(vAxCam, mtrxCam)
-                    If vAx.X = 0 AndAlso vAx.Y = 0 AndAlso vAx.Y = 0 Then Exit Sub   ' prevent Quaternion(0,0,0,phi)
+                    If vAx.X = 0 AndAlso vAx.Y = 0 AndAlso vAx.Z = 0 Then Exit Sub   ' prevent Quaternion(0,0,0,phi)
                     Dim q As New Quaternion(vAx, -AngleDiff * 180 / Math.PI)
                     Dim qrRot As New QuaternionRotation3D(q)
 

@@ -21,6 +21,16 @@ Module modConverters
         Dim _NullOffset As Vector3D
         Dim _generateFloating3D As Boolean
         ''' <summary>
+        ''' VisImage is the texture, Nothing when the texture is off. The colour camera sits 25 mm
+        ''' along X from the depth camera, so a colour texture shifts every vertex by _Offset.
+        ''' </summary>
+        Public Sub New(ByVal Sensor As KinectSensor, ByVal VisImage As Image)
+            _sensor = Sensor
+            _visImage = VisImage
+            _NullOffset = New Vector3D(0, 0, 0)
+            _Offset = New Vector3D(25, 0, 0)
+        End Sub
+        ''' <summary>
         ''' Its length must be FrameWidth * FrameHeight, because the vertex builders read
         ''' _depthData(X + Y * ImgWidth) for every pixel.
         ''' </summary>
@@ -234,10 +244,9 @@ Module modConverters
 
             ImgWidth = _sensor.DepthStream.FrameWidth
             ImgHeight = _sensor.DepthStream.FrameHeight
-            ' The FoV shrinks with resolution: at 640 wide the factor is 320/640 = 0.5, and at 320
-            ' wide it is 1.
-            HorFoV = _sensor.DepthStream.NominalHorizontalFieldOfView * CSng(320 / ImgWidth) 'Convert the nominal kinect FoV to the imaged FoV by taking out the FoV of the unused image slice
-            VertFoV = _sensor.DepthStream.NominalVerticalFieldOfView * CSng(240 / ImgHeight)
+            ' Every depth resolution images the sensor's whole nominal field of view.
+            HorFoV = _sensor.DepthStream.NominalHorizontalFieldOfView
+            VertFoV = _sensor.DepthStream.NominalVerticalFieldOfView
             HorAnglePer = HorFoV / ImgWidth
             VertAnglePer = VertFoV / ImgHeight
             ' Only the Visual texture gets _Offset. IR and None use _NullOffset.
@@ -300,8 +309,8 @@ Module modConverters
 
             ImgWidth = _sensor.DepthStream.FrameWidth
             ImgHeight = _sensor.DepthStream.FrameHeight
-            HorFoV = _sensor.DepthStream.NominalHorizontalFieldOfView * CSng(320 / ImgWidth) 'Convert the nominal kinect FoV to the imaged FoV by taking out the FoV of the unused image slice
-            VertFoV = _sensor.DepthStream.NominalVerticalFieldOfView * CSng(240 / ImgHeight)
+            HorFoV = _sensor.DepthStream.NominalHorizontalFieldOfView
+            VertFoV = _sensor.DepthStream.NominalVerticalFieldOfView
             HorAnglePer = HorFoV / ImgWidth
             VertAnglePer = VertFoV / ImgHeight
             If _imgType = ImageType.IR OrElse _imgType = ImageType.None Then
@@ -366,6 +375,12 @@ Module modConverters
                     If _3DData.Vertices(CurrentObj.Verts(VertIndex)).UsedBy Is Nothing Then _3DData.Vertices(CurrentObj.Verts(VertIndex)).UsedBy = New List(Of Integer)
                     _3DData.Vertices(CurrentObj.Verts(VertIndex)).UsedBy.Add(index)
                 Next
+            Next
+        End Sub
+        Private Sub CalcQuadNormals()
+            If _3DData Is Nothing OrElse _3DData.Children Is Nothing OrElse _3DData.Vertices Is Nothing Then Exit Sub
+            For index As Integer = 0 To _3DData.Children.Count - 1                  'Each quad's normal, which CalcVertNormals averages into its vertices
+                _3DData.Children(index).CalculateNormal(_3DData.Vertices)
             Next
         End Sub
         Private Sub CalcVertNormals()

@@ -124,6 +124,13 @@ Module modMesh
             Location = NewLocation
             Normal = NewNormal
         End Sub
+        ''' <summary>
+        ''' Places a pixel seen at the given vertical and horizontal angles (radians) and depth (mm):
+        ''' -Z is the depth, as UpdateDataRange and the cutoffs read it.
+        ''' </summary>
+        Public Sub New(ByVal VertAngle As Double, ByVal HorAngle As Double, ByVal Depth As Double)
+            Location = New Point3D(Depth * Math.Tan(HorAngle), Depth * Math.Tan(VertAngle), -Depth)
+        End Sub
     End Class
 
 #End Region
