@@ -328,19 +328,19 @@ Module modConverters
 
                     ' The four corners follow the order of the quad's texture points: upper-left,
                     ' lower-left, lower-right, upper-right.
-                    CurrentVert = New modMesh.Vertex((VertAngle + (VertAnglePer / 2)) / 180 * Math.PI, (HorAngle - HorAnglePer) / 180 * Math.PI, _depthData(X + Y * ImgWidth))
+                    CurrentVert = New modMesh.Vertex((VertAngle + (VertAnglePer / 2)) / 180 * Math.PI, (HorAngle - (HorAnglePer / 2)) / 180 * Math.PI, _depthData(X + Y * ImgWidth))
                     CurrentVert.Location = Point3D.Add(CurrentVert.Location, Offset)
                     GenerateFloatVerts.Add(CurrentVert)
 
-                    CurrentVert = New modMesh.Vertex((VertAngle - (VertAnglePer / 2)) / 180 * Math.PI, (HorAngle - HorAnglePer) / 180 * Math.PI, _depthData(X + Y * ImgWidth))
+                    CurrentVert = New modMesh.Vertex((VertAngle - (VertAnglePer / 2)) / 180 * Math.PI, (HorAngle - (HorAnglePer / 2)) / 180 * Math.PI, _depthData(X + Y * ImgWidth))
                     CurrentVert.Location = Point3D.Add(CurrentVert.Location, Offset)
                     GenerateFloatVerts.Add(CurrentVert)
 
-                    CurrentVert = New modMesh.Vertex((VertAngle - (VertAnglePer / 2)) / 180 * Math.PI, (HorAngle + HorAnglePer) / 180 * Math.PI, _depthData(X + Y * ImgWidth))
+                    CurrentVert = New modMesh.Vertex((VertAngle - (VertAnglePer / 2)) / 180 * Math.PI, (HorAngle + (HorAnglePer / 2)) / 180 * Math.PI, _depthData(X + Y * ImgWidth))
                     CurrentVert.Location = Point3D.Add(CurrentVert.Location, Offset)
                     GenerateFloatVerts.Add(CurrentVert)
 
-                    CurrentVert = New modMesh.Vertex((VertAngle + (VertAnglePer / 2)) / 180 * Math.PI, (HorAngle + HorAnglePer) / 180 * Math.PI, _depthData(X + Y * ImgWidth))
+                    CurrentVert = New modMesh.Vertex((VertAngle + (VertAnglePer / 2)) / 180 * Math.PI, (HorAngle + (HorAnglePer / 2)) / 180 * Math.PI, _depthData(X + Y * ImgWidth))
                     CurrentVert.Location = Point3D.Add(CurrentVert.Location, Offset)
                     GenerateFloatVerts.Add(CurrentVert)
                 Next

@@ -126,10 +126,13 @@ Module modMesh
         End Sub
         ''' <summary>
         ''' Places a pixel seen at the given vertical and horizontal angles (radians) and depth (mm):
-        ''' -Z is the depth, as UpdateDataRange and the cutoffs read it.
+        ''' -Z is the depth, as UpdateDataRange and the cutoffs read it. X and Y point against the
+        ''' angles, because SetCenter turns the view half a turn: the top of the image (VertAngle
+        ''' > 0) lies at -Y and shows at the top, and HorAngle growing along a row shows left to
+        ''' right, as in the 2D preview.
         ''' </summary>
         Public Sub New(ByVal VertAngle As Double, ByVal HorAngle As Double, ByVal Depth As Double)
-            Location = New Point3D(Depth * Math.Tan(HorAngle), Depth * Math.Tan(VertAngle), -Depth)
+            Location = New Point3D(-Depth * Math.Tan(HorAngle), -Depth * Math.Tan(VertAngle), -Depth)
         End Sub
     End Class
 
