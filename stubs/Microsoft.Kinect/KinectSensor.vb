@@ -2,7 +2,8 @@
 ' registry serves. It holds only the members that PhotoGrab3D calls.
 ' The sensor sees a scene given by the environment variable KINECT_STANDIN_SCENE: a folder holding
 ' colour.png (any image that WPF decodes) and depth.png (a 16-bit grayscale PNG, each value a depth
-' in mm). While that folder exists KinectSensors holds one connected sensor, otherwise none.
+' in mm). While that folder exists KinectSensors holds one connected sensor, otherwise none; a
+' running sensor whose folder is taken away stops and KinectSensors raises StatusChanged.
 ' A started sensor raises the frames of each enabled stream from a DispatcherTimer on the thread
 ' that started it, at about the frame rate of the stream's format.
 Imports System.IO
@@ -115,10 +116,22 @@ Public Class KinectSensor
         _depthTimer.Interval = _depthStream.FrameInterval
         _depthTimer.IsEnabled = _isRunning AndAlso _depthStream.IsEnabled
     End Sub
+    ''' <summary>
+    ''' Unplugs the sensor once its scene folder is gone: it stops as Stop does, so no timer ticks
+    ''' again, and KinectSensors raises StatusChanged.
+    ''' </summary>
+    Private Function Unplugged() As Boolean
+        If Status = KinectStatus.Connected Then Return False
+        [Stop]()
+        _sensors.RaiseStatusChanged(Me)
+        Return True
+    End Function
     Private Sub ColorTick(ByVal sender As Object, ByVal e As EventArgs)
+        If Unplugged() Then Exit Sub
         RaiseEvent ColorFrameReady(Me, New ColorImageFrameReadyEventArgs(_colorStream.NewFrame))
     End Sub
     Private Sub DepthTick(ByVal sender As Object, ByVal e As EventArgs)
+        If Unplugged() Then Exit Sub
         RaiseEvent DepthFrameReady(Me, New DepthImageFrameReadyEventArgs(_depthStream.NewFrame))
     End Sub
 End Class
@@ -127,7 +140,7 @@ Public Class KinectSensorCollection
     Private ReadOnly _items As New List(Of KinectSensor)
 
     ''' <summary>
-    ''' Never raised: the stand-in's sensor comes and goes with its scene folder.
+    ''' Raised once when a running sensor finds its scene folder gone, with the sensor as sender.
     ''' </summary>
     Public Event StatusChanged As EventHandler(Of StatusChangedEventArgs)
 
@@ -144,6 +157,9 @@ Public Class KinectSensorCollection
     Friend Sub Refresh(ByVal Connected As KinectSensor)
         _items.Clear()
         If Connected IsNot Nothing Then _items.Add(Connected)
+    End Sub
+    Friend Sub RaiseStatusChanged(ByVal Sensor As KinectSensor)
+        RaiseEvent StatusChanged(Sensor, New StatusChangedEventArgs)
     End Sub
 End Class
 
