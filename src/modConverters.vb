@@ -326,21 +326,21 @@ Module modConverters
                 For X = 0 To ImgWidth - 1
                     HorAngle = HorAnglePer * (X - ImgWidth \ 2)
 
-                    ' The four corners follow the order of the quad's texture points: upper-left,
-                    ' lower-left, lower-right, upper-right.
-                    CurrentVert = New modMesh.Vertex((VertAngle + (VertAnglePer / 2)) / 180 * Math.PI, (HorAngle - (HorAnglePer / 2)) / 180 * Math.PI, _depthData(X + Y * ImgWidth))
-                    CurrentVert.Location = Point3D.Add(CurrentVert.Location, Offset)
-                    GenerateFloatVerts.Add(CurrentVert)
-
+                    ' The four corners follow the order of the quad's texture points: lower-left,
+                    ' upper-left, upper-right, lower-right.
                     CurrentVert = New modMesh.Vertex((VertAngle - (VertAnglePer / 2)) / 180 * Math.PI, (HorAngle - (HorAnglePer / 2)) / 180 * Math.PI, _depthData(X + Y * ImgWidth))
                     CurrentVert.Location = Point3D.Add(CurrentVert.Location, Offset)
                     GenerateFloatVerts.Add(CurrentVert)
 
-                    CurrentVert = New modMesh.Vertex((VertAngle - (VertAnglePer / 2)) / 180 * Math.PI, (HorAngle + (HorAnglePer / 2)) / 180 * Math.PI, _depthData(X + Y * ImgWidth))
+                    CurrentVert = New modMesh.Vertex((VertAngle + (VertAnglePer / 2)) / 180 * Math.PI, (HorAngle - (HorAnglePer / 2)) / 180 * Math.PI, _depthData(X + Y * ImgWidth))
                     CurrentVert.Location = Point3D.Add(CurrentVert.Location, Offset)
                     GenerateFloatVerts.Add(CurrentVert)
 
                     CurrentVert = New modMesh.Vertex((VertAngle + (VertAnglePer / 2)) / 180 * Math.PI, (HorAngle + (HorAnglePer / 2)) / 180 * Math.PI, _depthData(X + Y * ImgWidth))
+                    CurrentVert.Location = Point3D.Add(CurrentVert.Location, Offset)
+                    GenerateFloatVerts.Add(CurrentVert)
+
+                    CurrentVert = New modMesh.Vertex((VertAngle - (VertAnglePer / 2)) / 180 * Math.PI, (HorAngle + (HorAnglePer / 2)) / 180 * Math.PI, _depthData(X + Y * ImgWidth))
                     CurrentVert.Location = Point3D.Add(CurrentVert.Location, Offset)
                     GenerateFloatVerts.Add(CurrentVert)
                 Next
