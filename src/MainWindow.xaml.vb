@@ -324,17 +324,18 @@ Partial Public Class PhotoGrabWindow
         ' come out at the near (white) end instead of giving a negative GrayScale.
         Distance = Math.Max(MinValue, Distance)
 
-        ' The Integer difference is widened to Double before the multiply, so 65535 times a depth
-        ' span never overflows Integer arithmetic. If Min = Max and Distance = Min, this is 0/0,
-        ' which gives the NaN handled below.
-        Dim GrayScale As Double = CType((Distance - MinValue) * CDbl(UShort.MaxValue) / (MaxValue - MinValue), Double)
+        ' The Integer difference is widened to Double before the multiply, and the divisor is taken
+        ' in Double, so neither a depth span nor a frame with no known depth (MaxValue still at
+        ' Integer.MinValue) overflows Integer arithmetic. If Min = Max and Distance = Min, this is
+        ' 0/0, which gives the NaN handled below. Depths at or beyond MaxValue come out black.
+        Dim GrayScale As Double = CType((Distance - MinValue) * CDbl(UShort.MaxValue) / (MaxValue - CDbl(MinValue)), Double)
         If Double.IsNaN(GrayScale) = True Then
             Return UShort.MaxValue
 
         ElseIf Invert = True Then
-            Return CType(GrayScale Mod UShort.MaxValue, UShort)
+            Return CType(Math.Min(GrayScale, UShort.MaxValue), UShort)
         Else
-            Return CType(UShort.MaxValue - GrayScale Mod UShort.MaxValue, UShort)
+            Return CType(UShort.MaxValue - Math.Min(GrayScale, UShort.MaxValue), UShort)
         End If
     End Function
     Private Function ConvertToGrayRange(ByVal Distance As Integer, ByVal MinValue As Integer, ByVal MaxValue As Integer, Optional ByVal Invert As Boolean = False) As UShort
@@ -427,6 +428,7 @@ Partial Public Class PhotoGrabWindow
 
                     If .IsKnownDepth Then
                         tFloorData = .Depth
+                        tCeilingData = Short.MaxValue   ' A later gap looks for its own ceiling.
                     ElseIf .Depth > Max Then                                                     ' If this pixels depth is above the set maxDepth
                         For a As Integer = j + 1 To i + _sensor.DepthStream.FrameWidth - 1         '  - FORWARD sweep on X, get first ceiling or floor depth
                             If DepthData(a).IsKnownDepth Then          '  - and stop there.
@@ -593,8 +595,8 @@ Partial Public Class PhotoGrabWindow
         If _sensor Is Nothing Then Exit Sub
         Dim NumberOfSecondsForSensorStartCheck As Integer = 5
         Dim dtStart As Date = Now
-        ' Calls Start repeatedly until the sensor runs or the Seconds part of the elapsed time
-        ' reaches 5. The loop runs on the UI thread, so the window does not respond meanwhile.
+        ' Calls Start repeatedly until the sensor runs or 5 seconds have passed. The loop runs on
+        ' the UI thread, so the window does not respond meanwhile.
         Do
             Try
                 _sensor.Start()
@@ -603,7 +605,7 @@ Partial Public Class PhotoGrabWindow
             End Try
             If _sensor.IsRunning Then Exit Do
             Dim ts As TimeSpan = Now - dtStart
-            If ts.Seconds = NumberOfSecondsForSensorStartCheck Then Exit Do
+            If ts.TotalSeconds >= NumberOfSecondsForSensorStartCheck Then Exit Do
         Loop
         ' If the sensor never started, it is dropped and polling begins again. The empty Label is
         ' the one CheckTimer_Tick animates and later removes.
@@ -912,15 +914,15 @@ Partial Public Class PhotoGrabWindow
 
         End If
 
-        ' Write the vertices and associated information.
+        ' Write the vertices and associated information, with a decimal point in any culture.
         For i As Integer = 0 To Data.Vertices.Count - 1
-            sw.WriteLine("v " & CSng(Data.Vertices.Item(i).Location.X * pointsize) & " " & CSng(Data.Vertices.Item(i).Location.Y * pointsize) & " " & CSng(Data.Vertices.Item(i).Location.Z * pointsize))
+            sw.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "v {0} {1} {2}", CSng(Data.Vertices.Item(i).Location.X * pointsize), CSng(Data.Vertices.Item(i).Location.Y * pointsize), CSng(Data.Vertices.Item(i).Location.Z * pointsize)))
             ' OBJ texture V runs upward while WPF texture Y runs downward, hence 1 - Y.
-            sw.WriteLine("vt " & CSng(Data.Vertices.Item(i).TextureCoordinate.X) & " " & (1 - CSng(Data.Vertices.Item(i).TextureCoordinate.Y)))
+            sw.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "vt {0} {1}", CSng(Data.Vertices.Item(i).TextureCoordinate.X), (1 - CSng(Data.Vertices.Item(i).TextureCoordinate.Y))))
             Dim nrml As New Vector3D(Data.Vertices.Item(i).Normal.X, Data.Vertices.Item(i).Normal.Y, Data.Vertices.Item(i).Normal.Z)
             nrml.Negate()
 
-            sw.WriteLine("vn " & CSng(nrml.X) & " " & CSng(nrml.Y) & " " & CSng(nrml.Z))
+            sw.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "vn {0} {1} {2}", CSng(nrml.X), CSng(nrml.Y), CSng(nrml.Z)))
 
         Next
 

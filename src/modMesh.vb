@@ -18,12 +18,12 @@ Module modMesh
             Textures = Texts.Clone
         End Sub
         ''' <summary>
-        ''' Splits along the 0–2 diagonal, so corners 0 and 2 are required; without either one the
-        ''' result is Nothing, and callers must handle that. An unused corner 3 leaves triangle
-        ''' 0-1-2, and an unused corner 1 leaves triangle 0-2-3.
+        ''' Splits along the 0–2 diagonal, so corners 0 and 2 are required; without either one, or
+        ''' without both 1 and 3, the result is Nothing, and callers must handle that. An unused
+        ''' corner 3 leaves triangle 0-1-2, and an unused corner 1 leaves triangle 0-2-3.
         ''' </summary>
         Public Function ToSTL(ByRef Vertices As List(Of Vertex)) As STL()
-            If Not Vertices(Verts(0)).IsUsed OrElse Not Vertices(Verts(2)).IsUsed Then Return Nothing
+            If Not Vertices(Verts(0)).IsUsed OrElse Not Vertices(Verts(2)).IsUsed OrElse Not (Vertices(Verts(1)).IsUsed OrElse Vertices(Verts(3)).IsUsed) Then Return Nothing
             If Not Vertices(Verts(3)).IsUsed Then
                 Dim Triangle1 As New STL(Vertices(Verts(0)).Location, Vertices(Verts(1)).Location, Vertices(Verts(2)).Location,
                                     Textures(0), Textures(1), Textures(2),
