@@ -162,9 +162,9 @@ Module modConverters
                 End If
             End Get
             Set(ByVal value As SurfaceType)
-                ' Only 0 (Floating) selects floating quads. Any other value gives Stitched, which
-                ' is also the default.
-                If value = 0 Then
+                ' Only Floating selects floating quads. Any other value gives Stitched, which is
+                ' also the default.
+                If value = SurfaceType.Floating Then
                     _generateFloating3D = True
                 Else
                     _generateFloating3D = False
@@ -213,14 +213,14 @@ Module modConverters
         Private Function GenerateOBJs() As List(Of modMesh.OBJ)                                     'Generate a list of potential quadrilaterals in the mesh
             Dim ImgWidth, ImgHeight, X, Y As Integer
             Dim CurrentObj As modMesh.OBJ
-            Dim Depths(0 To 3) As Int32
+            Dim VertIndices(0 To 3) As Int32
             Dim Textures(0 To 3) As Point
             ImgWidth = _sensor.DepthStream.FrameWidth
             ImgHeight = _sensor.DepthStream.FrameHeight
             GenerateOBJs = New List(Of modMesh.OBJ)
             For Y = 0 To ImgHeight - 2
                 For X = 0 To ImgWidth - 2
-                    Depths = {X + Y * ImgWidth, X + (Y + 1) * ImgWidth, X + 1 + (Y + 1) * ImgWidth, X + 1 + Y * ImgWidth}
+                    VertIndices = {X + Y * ImgWidth, X + (Y + 1) * ImgWidth, X + 1 + (Y + 1) * ImgWidth, X + 1 + Y * ImgWidth}
                     ' GenerateVerts stores the bottom image row first, so list row Y is given v =
                     ' (ImgHeight - Y) / ImgHeight. WPF puts v = 0 at the top of a texture, so list
                     ' row 0 maps to the bottom edge, v = 1.
@@ -228,7 +228,7 @@ Module modConverters
                                  New Windows.Point(X / ImgWidth, (ImgHeight - Y - 1) / ImgHeight),
                                  New Windows.Point((X + 1) / ImgWidth, (ImgHeight - Y - 1) / ImgHeight),
                                  New Windows.Point((X + 1) / ImgWidth, (ImgHeight - Y) / ImgHeight)}
-                    CurrentObj = New modMesh.OBJ(Depths, Textures)
+                    CurrentObj = New modMesh.OBJ(VertIndices, Textures)
                     GenerateOBJs.Add(CurrentObj)
                 Next
             Next
@@ -278,21 +278,21 @@ Module modConverters
             Dim ImgWidth, ImgHeight, X, Y As Integer
             Dim Index As Integer = 0
             Dim CurrentObj As modMesh.OBJ
-            Dim Depths(0 To 3) As Int32
+            Dim VertIndices(0 To 3) As Int32
             Dim Textures(0 To 3) As Point
             ImgWidth = _sensor.DepthStream.FrameWidth
             ImgHeight = _sensor.DepthStream.FrameHeight
             GenerateFloatOBJs = New List(Of modMesh.OBJ)
             For Y = 0 To ImgHeight - 1
                 For X = 0 To ImgWidth - 1
-                    Depths = {Index, Index + 1, Index + 2, Index + 3}
+                    VertIndices = {Index, Index + 1, Index + 2, Index + 3}
                     ' These coordinates are centred on the pixel with half-pixel margins, so
                     ' neighbouring quads meet at the same texture edge.
                     Textures = {New Windows.Point((X - 0.5) / ImgWidth, (ImgHeight - Y + 0.5) / ImgHeight),
                                  New Windows.Point((X - 0.5) / ImgWidth, (ImgHeight - Y - 0.5) / ImgHeight),
                                  New Windows.Point((X + 0.5) / ImgWidth, (ImgHeight - Y - 0.5) / ImgHeight),
                                  New Windows.Point((X + 0.5) / ImgWidth, (ImgHeight - Y + 0.5) / ImgHeight)}
-                    CurrentObj = New modMesh.OBJ(Depths, Textures)
+                    CurrentObj = New modMesh.OBJ(VertIndices, Textures)
                     GenerateFloatOBJs.Add(CurrentObj)
                     Index += 4
                 Next
