@@ -1165,16 +1165,15 @@ Partial Public Class PhotoGrabWindow
         ' than adding to it.
         Group3DN.Children.Clear()
 
-        Dim GmetModel3DTmes As GeometryModel3D
-        Dim MeshTmes As MeshGeometry3D
-        Dim stlTmes() As modMesh.STL
-        Dim ptTmes() As Point3D
-        Dim nmTmes() As Vector3D
-        Dim tcTmes() As Point
+        Dim SurfaceModel As GeometryModel3D
+        Dim SurfaceMesh As MeshGeometry3D
+        Dim Triangles() As modMesh.STL
+        Dim TrianglePositions() As Point3D
+        Dim TriangleNormals() As Vector3D
+        Dim TriangleTextureCoords() As Point
 
-        Dim TmesTmp As modMesh.DataGroup = DisplayData
-        GmetModel3DTmes = New GeometryModel3D()
-        MeshTmes = New MeshGeometry3D()
+        SurfaceModel = New GeometryModel3D()
+        SurfaceMesh = New MeshGeometry3D()
 
         Dim IsZeroLenght As Boolean = False '--added so models with NO data are asigned a texture to the front & back faces, and to prevent culling issues.
 
@@ -1184,20 +1183,20 @@ Partial Public Class PhotoGrabWindow
         ' All triangles go into one MeshGeometry3D with no shared vertices. Each corner gets its
         ' own position, normal, texture coordinate and index, so Counter always equals the number
         ' of positions.
-        For i As Integer = 0 To TmesTmp.Children.Count - 1
-            stlTmes = TmesTmp.Children.Item(i).ToSTL(TmesTmp.Vertices)
+        For i As Integer = 0 To DisplayData.Children.Count - 1
+            Triangles = DisplayData.Children.Item(i).ToSTL(DisplayData.Vertices)
 
-            If stlTmes IsNot Nothing Then
-                For j As Integer = 0 To stlTmes.Length - 1
-                    ptTmes = stlTmes(j).GetPositions
-                    nmTmes = stlTmes(j).GetNormals
-                    tcTmes = stlTmes(j).GetTextureCoords
+            If Triangles IsNot Nothing Then
+                For j As Integer = 0 To Triangles.Length - 1
+                    TrianglePositions = Triangles(j).GetPositions
+                    TriangleNormals = Triangles(j).GetNormals
+                    TriangleTextureCoords = Triangles(j).GetTextureCoords
 
-                    For k As Integer = 0 To ptTmes.Length - 1
-                        MeshTmes.Positions.Add(ptTmes(k))
-                        MeshTmes.Normals.Add(nmTmes(k))
-                        MeshTmes.TextureCoordinates.Add(tcTmes(k))
-                        MeshTmes.TriangleIndices.Add(Counter)
+                    For k As Integer = 0 To TrianglePositions.Length - 1
+                        SurfaceMesh.Positions.Add(TrianglePositions(k))
+                        SurfaceMesh.Normals.Add(TriangleNormals(k))
+                        SurfaceMesh.TextureCoordinates.Add(TriangleTextureCoords(k))
+                        SurfaceMesh.TriangleIndices.Add(Counter)
                         Counter += 1
                     Next
                 Next
@@ -1207,22 +1206,21 @@ Partial Public Class PhotoGrabWindow
         Next
 
         If IsZeroLenght Then  '--added so models with NO data are asigned a texture to the front & back faces, and to prevent culling issues.
-            MeshTmes.TextureCoordinates.Add(New Point(0, 0))
-            MeshTmes.TextureCoordinates.Add(New Point(0, 1))
-            MeshTmes.TextureCoordinates.Add(New Point(1, 0))
-            MeshTmes.TextureCoordinates.Add(New Point(1, 1))
+            SurfaceMesh.TextureCoordinates.Add(New Point(0, 0))
+            SurfaceMesh.TextureCoordinates.Add(New Point(0, 1))
+            SurfaceMesh.TextureCoordinates.Add(New Point(1, 0))
+            SurfaceMesh.TextureCoordinates.Add(New Point(1, 1))
         End If
-        GmetModel3DTmes.Geometry = MeshTmes
-        GmetModel3DTmes.Material = texture
+        SurfaceModel.Geometry = SurfaceMesh
+        SurfaceModel.Material = texture
         ' A texture is used on both sides. Without one, the front is green and the back grey, so
         ' the two sides can be told apart.
         If textureBack Is Nothing Then
-            GmetModel3DTmes.BackMaterial = texture
+            SurfaceModel.BackMaterial = texture
         Else
-            GmetModel3DTmes.BackMaterial = textureBack
+            SurfaceModel.BackMaterial = textureBack
         End If
-        Model3DGp.Children.Add(GmetModel3DTmes)
-        TmesTmp = Nothing
+        Model3DGp.Children.Add(SurfaceModel)
 
 
         If Model3DGp IsNot Nothing Then
