@@ -328,7 +328,7 @@ Partial Public Class PhotoGrabWindow
         ' in Double, so neither a depth span nor a frame with no known depth (MaxValue still at
         ' Integer.MinValue) overflows Integer arithmetic. If Min = Max and Distance = Min, this is
         ' 0/0, which gives the NaN handled below. Depths at or beyond MaxValue come out black.
-        Dim GrayScale As Double = CType((Distance - MinValue) * CDbl(UShort.MaxValue) / (MaxValue - CDbl(MinValue)), Double)
+        Dim GrayScale As Double = (Distance - MinValue) * CDbl(UShort.MaxValue) / (MaxValue - CDbl(MinValue))
         If Double.IsNaN(GrayScale) = True Then
             Return UShort.MaxValue
 
@@ -339,7 +339,7 @@ Partial Public Class PhotoGrabWindow
         End If
     End Function
     Private Function ConvertToGrayRange(ByVal Distance As Integer, ByVal MinValue As Integer, ByVal MaxValue As Integer, Optional ByVal Invert As Boolean = False) As UShort
-        Dim GrayScale As Double = CType((Distance - MinValue) * CDbl(UShort.MaxValue) / (MaxValue - MinValue), Double)
+        Dim GrayScale As Double = (Distance - MinValue) * CDbl(UShort.MaxValue) / (MaxValue - MinValue)
         If Double.IsNaN(GrayScale) = True Then
             Return UShort.MaxValue
 
@@ -470,21 +470,21 @@ Partial Public Class PhotoGrabWindow
     End Sub
 
     ''' <summary>
-    ''' Mirrors each row of packed pixels. Here Stride is bytes per pixel and RowStride is bytes per
-    ''' row. With Width 640 and Stride 4, RowStride is 2560, and the first pixel of a row takes
-    ''' bytes 2556 to 2559 of that row, keeping the byte order inside the pixel.
+    ''' Mirrors each row of packed pixels. RowStride is bytes per row. With Width 640 and
+    ''' BytesPerPixel 4, RowStride is 2560, and the first pixel of a row takes bytes 2556 to 2559
+    ''' of that row, keeping the byte order inside the pixel.
     ''' </summary>
-    Private Function FlipHorizontally(ByVal ByteData() As Byte, ByVal Width As Integer, ByVal Stride As Integer) As Byte()
+    Private Function FlipHorizontally(ByVal ByteData() As Byte, ByVal Width As Integer, ByVal BytesPerPixel As Integer) As Byte()
         Dim i As Integer
         Dim j As Integer
         Dim k As Integer
         Dim ByteFlip(ByteData.Length - 1) As Byte
-        Dim RowStride As Integer = Width * Stride
+        Dim RowStride As Integer = Width * BytesPerPixel
 
         For i = 0 To ByteData.Length - 1 Step RowStride
-            For j = 0 To RowStride - 1 Step Stride
-                For k = 0 To Stride - 1
-                    ByteFlip(i + j + k) = ByteData(i + RowStride - j - Stride + k)
+            For j = 0 To RowStride - 1 Step BytesPerPixel
+                For k = 0 To BytesPerPixel - 1
+                    ByteFlip(i + j + k) = ByteData(i + RowStride - j - BytesPerPixel + k)
                 Next
             Next
         Next
@@ -950,8 +950,6 @@ Partial Public Class PhotoGrabWindow
         ' LookDirection the vector from the camera to the model centre, so one notch covers about
         ' a quarter of that distance.
         Dim dMove As Double = e.Delta / 500
-        Dim dimNear As Double = 0.001
-        Dim dimFar As Double = 200
         Dim mult As Double = 1
 
         dMove = dMove * mult
@@ -995,11 +993,9 @@ Partial Public Class PhotoGrabWindow
         Dim pt As New Point(ptMouse.X - (Track3DN.ActualWidth / 2), (Track3DN.ActualHeight / 2) - ptMouse.Y)
         Dim xDiff As Double = pt.X - mLastPos.X
         Dim yDiff As Double = pt.Y - mLastPos.Y
-        Dim mtrxCam As New Matrix3D
-        mtrxCam = Camera3DN.Transform.Value
+        Dim mtrxCam As Matrix3D = Camera3DN.Transform.Value
         Dim Delta As Double = 0
         Dim t3dGroup As New Transform3DGroup
-        Dim t3dgTemp As New Transform3DGroup
 
 
         ' Button codes: 1 rotates, 3 pans, 2 moves along the view. mMove records that a drag
@@ -1020,8 +1016,8 @@ Partial Public Class PhotoGrabWindow
             ElseIf xDiff <> 0 AndAlso yDiff = 0 Then
                 Delta = If(Math.Sign(xDiff) > 0, 0, Math.PI)
             End If
-            Dim AngleToVomMitten As Double = Delta + Math.PI / 2
-            Dim vAx As Vector3D = New Vector3D(Math.Cos(AngleToVomMitten) * 4, Math.Sin(AngleToVomMitten) * 4, 0)
+            Dim AxisAngle As Double = Delta + Math.PI / 2
+            Dim vAx As Vector3D = New Vector3D(Math.Cos(AxisAngle) * 4, Math.Sin(AxisAngle) * 4, 0)
 
             Dim Length As Double
             ' Turns 0.02 radians per pixel of movement, so a 10 pixel drag turns about 11.5
@@ -1239,22 +1235,22 @@ Partial Public Class PhotoGrabWindow
         mCenter = FindDisplayedCenter(Max, Min, Data.Vertices)
 
         Dim vUp As New Vector3D(0, 1, 0)
-        Dim Depth As Double
+        Dim Extent As Double
         ' Whichever extent is larger relative to the viewport's width or height sets the framing,
         ' so the model fits both ways.
         If (Max.X - Min.X) / V3D.ActualWidth >= (Max.Y - Min.Y) / V3D.ActualHeight Then
-            Depth = Max.X - Min.X
+            Extent = Max.X - Min.X
         Else
-            Depth = Max.Y - Min.Y
+            Extent = Max.Y - Min.Y
         End If
-        Depth = Depth * 2
+        Extent = Extent * 2
         Dim pCamera As New Point3D
         pCamera.X = (Max.X + Min.X) / 2
         pCamera.Y = (Max.Y + Min.Y) / 2
         ' Places the camera beyond Max.Z so that twice the chosen extent fills the field of view.
         ' For example, an extent of 1000 with FOV 45 puts it 2000 / (2 × 0.414) ≈ 2414 beyond
         ' Max.Z.
-        pCamera.Z = Max.Z + Depth / (2 * Math.Tan(Camera3DN.FieldOfView / 360 * Math.PI))
+        pCamera.Z = Max.Z + Extent / (2 * Math.Tan(Camera3DN.FieldOfView / 360 * Math.PI))
 
         Dim vCam As New Vector3D
         vCam.X = (Max.X + Min.X) / 2 - pCamera.X
